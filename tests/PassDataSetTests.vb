@@ -14,6 +14,13 @@ Public Class PassDataSetTests
         Return ds
     End Function
 
+    Private Shared Function TwoUsersAlone() As PassDataSet.passDataTable
+        Dim table As New PassDataSet.passDataTable()
+        table.AddpassRow("ann", 1234)
+        table.AddpassRow("bob", 42)
+        Return table
+    End Function
+
     Private Shared Sub AssertTwoUsers(table As PassDataSet.passDataTable)
         Assert.Equal(2, table.Count)
         Assert.Equal(1234, table.FindByuser("ann").Password)
@@ -97,32 +104,29 @@ Public Class PassDataSetTests
         AssertTwoUsers(back.Passes)
     End Sub
 
+    Private Shared Function XmlRoundTrip(Of T)(value As T) As T
+        Dim serializer As New XmlSerializer(GetType(T))
+        Dim xml As New StringWriter()
+        serializer.Serialize(xml, value)
+        Return CType(serializer.Deserialize(New StringReader(xml.ToString())), T)
+    End Function
+
     <Theory>
     <InlineData(SchemaSerializationMode.IncludeSchema)>
     <InlineData(SchemaSerializationMode.ExcludeSchema)>
     Public Sub GoesThroughXmlSerializer(mode As SchemaSerializationMode)
         Dim ds = TwoUsers()
         ds.SchemaSerializationMode = mode
-        Dim serializer As New XmlSerializer(GetType(PassDataSet))
-        Dim xml As New StringWriter()
-        serializer.Serialize(xml, ds)
-        Dim back = CType(serializer.Deserialize(New StringReader(xml.ToString())), PassDataSet)
-        AssertTwoUsers(back.Passes)
+        AssertTwoUsers(XmlRoundTrip(ds).Passes)
     End Sub
 
     <Fact>
     Public Sub GoesThroughXmlSerializerAsATableAlone()
-        Dim table As New PassDataSet.passDataTable()
-        table.AddpassRow("ann", 1234)
-        table.AddpassRow("bob", 42)
-        Dim serializer As New XmlSerializer(GetType(PassDataSet.passDataTable))
-        Dim xml As New StringWriter()
-        serializer.Serialize(xml, table)
-        AssertTwoUsers(CType(serializer.Deserialize(New StringReader(xml.ToString())), PassDataSet.passDataTable))
+        AssertTwoUsers(XmlRoundTrip(TwoUsersAlone()))
     End Sub
 
     ' J5
-    Private Shared Function RoundTrip(Of T)(value As T) As T
+    Private Shared Function BinaryRoundTrip(Of T)(value As T) As T
         Dim formatter As New BinaryFormatter()
         Using stream As New MemoryStream()
             formatter.Serialize(stream, value)
@@ -137,14 +141,11 @@ Public Class PassDataSetTests
     Public Sub GoesThroughBinaryFormatter(mode As SchemaSerializationMode)
         Dim ds = TwoUsers()
         ds.SchemaSerializationMode = mode
-        AssertTwoUsers(RoundTrip(ds).Passes)
+        AssertTwoUsers(BinaryRoundTrip(ds).Passes)
     End Sub
 
     <Fact>
     Public Sub GoesThroughBinaryFormatterAsATableAlone()
-        Dim table As New PassDataSet.passDataTable()
-        table.AddpassRow("ann", 1234)
-        table.AddpassRow("bob", 42)
-        AssertTwoUsers(RoundTrip(table))
+        AssertTwoUsers(BinaryRoundTrip(TwoUsersAlone()))
     End Sub
 End Class
